@@ -429,19 +429,19 @@ Public Class SQLDBTool
         ''' Compares against the stored objects, not parameter names.
         ''' </summary>
         Public Function Contains(ByVal value As Object) As Boolean Implements System.Collections.IList.Contains
-            Return List.Contains(value)
+            Return InnerList.Contains(value)
         End Function
 
         Public Sub CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements System.Collections.ICollection.CopyTo
-            List.CopyTo(array, index)
+            InnerList.CopyTo(array, index)
         End Sub
 
         Public Function IndexOf(ByVal value As Object) As Integer Implements System.Collections.IList.IndexOf
-            Return List.IndexOf(value)
+            Return InnerList.IndexOf(value)
         End Function
 
         Public Sub Insert(ByVal index As Integer, ByVal value As Object) Implements System.Collections.IList.Insert
-            List.Insert(index, value)
+            InnerList.Insert(index, value)
         End Sub
 
         ''' <summary>
@@ -453,33 +453,33 @@ Public Class SQLDBTool
 
         Public ReadOnly Property IsFixedSize() As Boolean Implements System.Collections.IList.IsFixedSize
             Get
-                Return List.IsFixedSize
+                Return InnerList.IsFixedSize
             End Get
         End Property
 
         Public ReadOnly Property IsReadOnly() As Boolean Implements System.Collections.IList.IsReadOnly
             Get
-                Return List.IsReadOnly
+                Return InnerList.IsReadOnly
             End Get
         End Property
 
         Public ReadOnly Property IsSynchronized() As Boolean Implements System.Collections.ICollection.IsSynchronized
             Get
-                Return List.IsSynchronized
+                Return InnerList.IsSynchronized
             End Get
         End Property
 
         Public Sub Remove(ByVal value As Object) Implements System.Collections.IList.Remove
-            List.Remove(value)
+            InnerList.Remove(value)
         End Sub
 
         Public Sub RemoveAt(ByVal index As Integer) Implements System.Collections.IList.RemoveAt
-            List.RemoveAt(index)
+            InnerList.RemoveAt(index)
         End Sub
 
         Public ReadOnly Property SyncRoot() As Object Implements System.Collections.ICollection.SyncRoot
             Get
-                Return List.SyncRoot
+                Return InnerList.SyncRoot
             End Get
         End Property
     End Class
