@@ -113,7 +113,12 @@ Public Class SQLDBTool
                 .SelectCommand = parSqlCm
                 .SelectCommand.Transaction = parSqlCm.Transaction
                 dtTable = New DataTable
-                .Fill(dtTable)
+                Try
+                    .Fill(dtTable)
+                Catch ex As Exception
+                    If NewCnjudge = True Then CloseCn(parSqlCm.Connection)
+                    Throw
+                End Try
             End With
         End With
         If NewCnjudge = True Then
@@ -154,7 +159,13 @@ Public Class SQLDBTool
 
         ' ExecuteScalar returns the first column of the first row, Nothing when there are no
         ' rows, and DBNull.Value for a SQL NULL.
-        Dim objRet As Object = objSqlCm.ExecuteScalar
+        Dim objRet As Object
+        Try
+            objRet = objSqlCm.ExecuteScalar
+        Catch ex As Exception
+            If NewCnjudge = True Then CloseCn(parCn)
+            Throw
+        End Try
         ' The command is disposed only when this method also created the connection.
         If NewCnjudge = True Then
             CloseCn(parCn)
@@ -177,7 +188,12 @@ Public Class SQLDBTool
             If .Connection.State <> ConnectionState.Open Then
                 .Connection.Open()
             End If
-            objRet = .ExecuteScalar
+            Try
+                objRet = .ExecuteScalar
+            Catch ex As Exception
+                If NewCnjudge = True Then CloseCn(.Connection)
+                Throw
+            End Try
         End With
         If NewCnjudge = True Then
             With parSqlCm
@@ -240,12 +256,12 @@ Public Class SQLDBTool
                                            Optional ByRef objSqlCn As SqlConnection = Nothing _
                                            ) As Boolean
         Dim bolNewTransJudge As Boolean = False
-        ' Returns True only when it opened a new connection and began a transaction on it. The
-        ' caller then owns the commit or rollback and the closing of objSqlCn.
+        ' Returns True only when it began a transaction, on parCn or else on a new connection that
+        ' it opens. The caller then owns the commit or rollback and the closing of objSqlCn.
         If parSqlCm Is Nothing Then
             If parTrans Is Nothing Then
-                objSqlCn = NewCn()
-                objSqlCn.Open()
+                objSqlCn = If(parCn, NewCn())
+                If objSqlCn.State <> ConnectionState.Open Then objSqlCn.Open()
                 objSqlCm = objSqlCn.CreateCommand
                 objSqlCm.CommandType = CommandType.Text
                 objSqlTrans = objSqlCn.BeginTransaction
@@ -281,8 +297,8 @@ Public Class SQLDBTool
         Dim bolNewTransJudge As Boolean = False
         If parSqlCm Is Nothing Then
             If parTrans Is Nothing Then
-                objSqlCn = NewCn()
-                objSqlCn.Open()
+                objSqlCn = If(parCn, NewCn())
+                If objSqlCn.State <> ConnectionState.Open Then objSqlCn.Open()
                 objSqlCm = objSqlCn.CreateCommand
                 objSqlCm.CommandType = CommandType.Text
                 objSqlTrans = objSqlCn.BeginTransaction
@@ -328,8 +344,8 @@ Public Class SQLDBTool
         Dim bolNewTransJudge As Boolean = False
         If parSqlCm Is Nothing Then
             If parTrans Is Nothing Then
-                objSqlCn = NewCn()
-                objSqlCn.Open()
+                objSqlCn = If(parCn, NewCn())
+                If objSqlCn.State <> ConnectionState.Open Then objSqlCn.Open()
                 objSqlCm = objSqlCn.CreateCommand
                 objSqlCm.CommandType = CommandType.Text
                 objSqlTrans = objSqlCn.BeginTransaction
@@ -385,8 +401,9 @@ Public Class SQLDBTool
                 Return Nothing
             End Get
             Set(ByVal Value As Object)
-                ' The setter ignores parameterName and appends Value to the end of the list.
-                List.Add(Value)
+                ' A parameter of that name (ignoring case) is replaced; otherwise Value is appended.
+                Dim I As Integer = IndexOf(parameterName)
+                If I < 0 Then List.Add(Value) Else List.Item(I) = Value
             End Set
         End Property
 

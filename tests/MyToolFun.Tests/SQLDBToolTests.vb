@@ -83,6 +83,12 @@ Public Class JobTests
         tr.Commit()
         SQLDBTool.CloseCn(cn)
         Assert.Equal(4, CInt(SQLDBTool.GetDbVal("SELECT COUNT(*) FROM checked")))
+        Dim own = SQLDBTool.NewCn()
+        own.Open()
+        Assert.True(SQLDBTool.CheckConnection(Nothing, Nothing, own, Params("@id", 5), "INSERT INTO checked (id) VALUES (@id)", cm, tr, cn))
+        Assert.Same(own, cm.Connection)
+        tr.Rollback()
+        SQLDBTool.CloseCn(own)
     End Sub
 
     <Fact>
