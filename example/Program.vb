@@ -1,4 +1,4 @@
-' Runs each job of SQLDBTool against the database that SqlDBCn in App.config names.
+' Runs each call of SQLDBTool against the database that SqlDBCn in App.config names.
 Module Program
     Sub Main()
         Dim cm As SqlCommand = Nothing, tr As SqlTransaction = Nothing, cn As SqlConnection = Nothing

@@ -13,7 +13,7 @@ Public Class StandInCollection
 End Class
 
 <Collection("StandIn")>
-Public Class JobTests
+Public Class SQLDBToolTests
     Public Shared Function Params(name As String, value As Object) As SQLDBTool.ParameterCollection
         Dim list As New SQLDBTool.ParameterCollection
         list.Add(New SqlParameter(name, value))
@@ -101,7 +101,7 @@ Public Class JobTests
 End Class
 
 <Collection("StandIn")>
-Public Class RuleTests
+Public Class SQLDBToolEdgeCaseTests
     <Fact>
     Public Sub NewCnTakesItsArgumentThenItsKeysInOrder()
         Dim appName = Function(cn As SqlConnection) New SqlConnectionStringBuilder(cn.ConnectionString).ApplicationName
@@ -166,7 +166,7 @@ Public Class RuleTests
 
     <Fact>
     Public Sub ParameterCollectionFindsNamesIgnoringCase()
-        Dim list = JobTests.Params("@Id", 1)
+        Dim list = SQLDBToolTests.Params("@Id", 1)
         list.Add(New SqlParameter("@ID", 2))
         Assert.Equal(1, list("@id").Value)
         Assert.True(list.Contains("@iD"))
