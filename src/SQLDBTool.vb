@@ -271,8 +271,6 @@ Public Class SQLDBTool
             Else
                 objSqlTrans = parTrans
                 If parSqlCm Is Nothing Then
-                    objSqlCm = New SqlCommand
-                    objSqlCm.Connection = parTrans.Connection
                     objSqlCm = parTrans.Connection.CreateCommand
                     objSqlCm.Transaction = parTrans
                 Else
@@ -308,8 +306,6 @@ Public Class SQLDBTool
             Else
                 objSqlTrans = parTrans
                 If parSqlCm Is Nothing Then
-                    objSqlCm = New SqlCommand
-                    objSqlCm.Connection = parTrans.Connection
                     objSqlCm = parTrans.Connection.CreateCommand
                     objSqlCm.Transaction = parTrans
                 Else
@@ -355,8 +351,6 @@ Public Class SQLDBTool
             Else
                 objSqlTrans = parTrans
                 If parSqlCm Is Nothing Then
-                    objSqlCm = New SqlCommand
-                    objSqlCm.Connection = parTrans.Connection
                     objSqlCm = parTrans.Connection.CreateCommand
                     objSqlCm.Transaction = parTrans
                 Else
